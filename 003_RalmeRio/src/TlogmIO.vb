@@ -25,12 +25,12 @@ Public Class TlogmIO
     Private vQualityOfSignal As String = ""
     Private vErrorMessage As String = ""
     ''' <summary>
-    ''' The first index is ModemType (0 to 3) and the second is CommandType (0 to 79, SetEscape
-    ''' being 79). Logger commands are filled only in the TlogM row and GSM commands only in the
+    ''' The first index is ModemType (0 to 3) and the second is CommandType (0 to 80, SetEscape
+    ''' being 79 and DeleteRangeTimeMeter 80). Logger commands are filled only in the TlogM row and GSM commands only in the
     ''' three modem rows; SetEscape is in every row. Any entry not set by InizializzaComandiAT stays
     ''' Nothing.
     ''' </summary>
-    Private arCommandAt(3, 79) As String
+    Private arCommandAt(3, 80) As String
     Private components As System.ComponentModel.IContainer
     Private vConnectionType As ConnectionType
     Private StoInviandoUnMessaggio As Boolean = False
@@ -137,9 +137,48 @@ Public Class TlogmIO
         End Get
     End Property
 
+    ''' <summary>
+    ''' True when the port of this connection type is among the ports of the machine.
+    ''' </summary>
     Public Function CntExistPort() As Boolean
-
+        Return Array.IndexOf(SerialPort.GetPortNames(), PortSettings().PortName) > -1
     End Function
+
+    ''' <summary>
+    ''' Opens the port of this connection type with its settings from TlogmParameters, and for GSM and
+    ''' SMS takes the modem type from there too; then Status is Ready and the SIM is checked. On
+    ''' failure Status stays (or, when the SIM check fails, goes back to) NotReady, with ErrorMessage
+    ''' and OpenConnErrorCode 1 (the port) or 2 (the SIM).
+    ''' </summary>
+    Public Sub OpenComm()
+
+        vErrorMessage = ""
+        vOpenConnErroreCode = 0
+
+        Try
+            Dim Settings As CntConnectionRs232 = PortSettings()
+            miComPort = CInt(Settings.PortName.Replace("COM", ""))
+            With moRS232
+                .Port = miComPort
+                .BaudRate = Settings.BaudRate
+                .DataBit = Settings.DataBits
+                .StopBit = Settings.StopBits
+                .Parity = Settings.Parity
+                .Timeout = Settings.ReadTimeout
+                .Open()
+            End With
+        Catch oEx As System.Exception
+            vErrorMessage = oEx.Message
+            vOpenConnErroreCode = 1
+            Return
+        End Try
+
+        If vConnectionType <> ConnectionType.RS232 Then vModemType = CType(New TlogmParameters().ModemType, ModemType)
+        vTlogmStatus = TlogmStatus.Ready
+        StartThread(vConnectionType)
+        If vTlogmStatus = TlogmStatus.NotReady Then vOpenConnErroreCode = 2
+
+    End Sub
 
     ''' <summary>
     ''' Only GSM and SMS need a registered SIM, and a failed check closes the port.
@@ -147,7 +186,12 @@ Public Class TlogmIO
     Private Sub StartThread(ByVal vConnectionType As ConnectionType)
 
         If vConnectionType = RalmeRio.TlogmIO.ConnectionType.GSM Or vConnectionType = RalmeRio.TlogmIO.ConnectionType.SMS Then
-            If Not RegistraGsm() Then CloseComm()
+            If Not RegistraGsm() Then
+                ' CloseComm clears ErrorMessage; the failed check's text is kept.
+                Dim RegistraGsmError As String = vErrorMessage
+                CloseComm()
+                vErrorMessage = RegistraGsmError
+            End If
         End If
 
     End Sub
@@ -819,7 +863,7 @@ Public Class TlogmIO
         arCommandAt(ModemType.TlogM, RalmeRio.TlogmIO.CommandType.DeleteGprsConnectionAuthentication) = "AT+GPRSAUTH=,"
         arCommandAt(ModemType.TlogM, RalmeRio.TlogmIO.CommandType.DeleteMail) = "AT+MAILLIST=@Index,!"
         arCommandAt(ModemType.TlogM, RalmeRio.TlogmIO.CommandType.DeleteMeter) = "AT+CNTDEREG=@IdMeter"
-        arCommandAt(ModemType.TlogM, RalmeRio.TlogmIO.CommandType.DeleteRangeTimeMeter) = "AT+GSMWIN=!"
+        arCommandAt(ModemType.TlogM, RalmeRio.TlogmIO.CommandType.DeleteRangeTimeMeter) = "AT+RFWIN=!"
         arCommandAt(ModemType.TlogM, RalmeRio.TlogmIO.CommandType.DeleteRangeTimeGSM) = "AT+GSMWIN=!"
         arCommandAt(ModemType.TlogM, RalmeRio.TlogmIO.CommandType.DeleteServerMailConfiguration) = "AT+SMTPCONFIG=,"
         arCommandAt(ModemType.TlogM, RalmeRio.TlogmIO.CommandType.DeleteServerMailConnectionAuthentication) = "AT+SMTPAUTH=,"
@@ -1999,6 +2043,10 @@ Public Class TlogmIO
     ''' settings come from a new TlogmParameters on every call.
     ''' </summary>
     Private Function TestConnRs232() As Boolean
+        Return PortSettings().TestConnRs232()
+    End Function
+
+    Private Function PortSettings() As CntConnectionRs232
         Dim CntParam As New TlogmParameters
         Dim CntConnRs232 As New CntConnectionRs232
 
@@ -2021,13 +2069,13 @@ Public Class TlogmIO
                     End Select
 
                     Select Case CntParam.TlogmParity
-                        Case TlogmParameters.DataParity.Even
+                        Case TlogmParameters.DataParity.Parity_Even
                             .Parity = System.IO.Ports.Parity.Even
-                        Case TlogmParameters.DataParity.Mark
+                        Case TlogmParameters.DataParity.Parity_Mark
                             .Parity = System.IO.Ports.Parity.Mark
-                        Case TlogmParameters.DataParity.None
+                        Case TlogmParameters.DataParity.Parity_None
                             .Parity = System.IO.Ports.Parity.None
-                        Case TlogmParameters.DataParity.Odd
+                        Case TlogmParameters.DataParity.Parity_Odd
                             .Parity = System.IO.Ports.Parity.Odd
                         Case Else
                             .Parity = System.IO.Ports.Parity.None
@@ -2054,13 +2102,13 @@ Public Class TlogmIO
                     End Select
 
                     Select Case CntParam.ModemParity
-                        Case TlogmParameters.DataParity.Even
+                        Case TlogmParameters.DataParity.Parity_Even
                             .Parity = System.IO.Ports.Parity.Even
-                        Case TlogmParameters.DataParity.Mark
+                        Case TlogmParameters.DataParity.Parity_Mark
                             .Parity = System.IO.Ports.Parity.Mark
-                        Case TlogmParameters.DataParity.None
+                        Case TlogmParameters.DataParity.Parity_None
                             .Parity = System.IO.Ports.Parity.None
-                        Case TlogmParameters.DataParity.Odd
+                        Case TlogmParameters.DataParity.Parity_Odd
                             .Parity = System.IO.Ports.Parity.Odd
                         Case Else
                             .Parity = System.IO.Ports.Parity.None
@@ -2072,7 +2120,7 @@ Public Class TlogmIO
 
         End Select
 
-        Return CntConnRs232.TestConnRs232()
+        Return CntConnRs232
 
     End Function
 
@@ -2104,7 +2152,8 @@ Public Class TlogmIO
     ''' ReadMessage 69, ReadAllMessages 70, DeleteMessage 71, ReceiptMessageEnabled 72,
     ''' ConnectionTypeModemMultistandardV32 73, ModemDialing 76, DisconnectModem 77 and SetEscape
     ''' 79. The GSM code uses those numbers as literals, so inserting or moving a member shifts
-    ''' every literal lookup. A member after SetEscape needs a larger upper bound in arCommandAt.
+    ''' every literal lookup. DeleteRangeTimeMeter, after SetEscape, is 80, the upper bound of
+    ''' arCommandAt; a further member needs a larger one.
     ''' </summary>
     Public Enum CommandType
         ' Comandi globali
@@ -2156,7 +2205,6 @@ Public Class TlogmIO
         SetServerMailConnectionAuthentication
         DeleteGprsConnectionAuthentication
         DeleteRangeTimeGSM
-        DeleteRangeTimeMeter
         DeleteServerMailConfiguration = 48
         DeleteServerMailConnectionAuthentication
         SetGsmNumber
@@ -2192,6 +2240,7 @@ Public Class TlogmIO
         DisconnectModem
         AutomaticConnection
         SetEscape
+        DeleteRangeTimeMeter
 
 
     End Enum
