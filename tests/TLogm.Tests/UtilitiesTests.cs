@@ -1,0 +1,34 @@
+using System.Data;
+using Xunit;
+
+public class UtilitiesTests
+{
+    [Fact]
+    public void TextTranslate_KnownSentenceTranslated_UnknownReturnedAsItIs()
+    {
+        DataTable languages = Settings.Table("tbl_Languages", "ID", "Language");
+        languages.Rows.Add("1", "Italiano");
+        languages.Rows.Add("2", "English");
+        languages.WriteXml("tbl_Languages.xml", XmlWriteMode.WriteSchema);
+        DataTable italian = Settings.Table("tbl_Italiano", "ID", "Description");
+        italian.Rows.Add("7", "Ottimo");
+        italian.WriteXml("tbl_Italiano.xml", XmlWriteMode.WriteSchema);
+        DataTable english = Settings.Table("tbl_English", "ID", "Description");
+        english.Rows.Add("7", "Excellent");
+        english.WriteXml("tbl_English.xml", XmlWriteMode.WriteSchema);
+
+        Utilities cu = new Utilities();
+        Assert.Equal("Excellent", cu.textTranslate("Ottimo", 2));
+        Assert.Equal("Ottimo", cu.textTranslate("Ottimo", 1));
+        Assert.Equal("Buono", cu.textTranslate("Buono", 2));
+    }
+
+    [Fact]
+    public void EncryptThenDecrypt_GivesTheTextBack()
+    {
+        Utilities cu = new Utilities();
+        string secret = cu.EncryptString("password", "K3y!2026");
+        Assert.NotEqual("password", secret);
+        Assert.Equal("password", cu.DecryptString(secret, "K3y!2026"));
+    }
+}
