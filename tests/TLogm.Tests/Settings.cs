@@ -34,6 +34,16 @@ static class Settings
             options.SqlConnection = TestDatabase;
     }
 
+    /// <summary>ECVCON_Parameters.xml with these rows: the logger's, then the modem's.</summary>
+    public static TlogmParameters WriteLines(params string[][] rows)
+    {
+        DataTable dt = Table("ECVCON_Parameters", "ModemType", "Port", "BaudRate", "DataBit", "StopBit", "Parity", "TimeOut");
+        foreach (string[] row in rows)
+            dt.Rows.Add(row);
+        dt.WriteXml(Folder + "\\ECVCON_Parameters.xml", XmlWriteMode.WriteSchema);
+        return new TlogmParameters();
+    }
+
     public static DataTable Table(string name, params string[] columns)
     {
         DataTable dt = new DataTable(name);

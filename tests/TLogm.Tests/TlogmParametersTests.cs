@@ -1,22 +1,12 @@
-using System.Data;
 using Xunit;
 
 public class TlogmParametersTests
 {
-    private static TlogmParameters Read(params string[][] rows)
-    {
-        DataTable dt = Settings.Table("ECVCON_Parameters", "ModemType", "Port", "BaudRate", "DataBit", "StopBit", "Parity", "TimeOut");
-        foreach (string[] row in rows)
-            dt.Rows.Add(row);
-        dt.WriteXml(Settings.Folder + "\\ECVCON_Parameters.xml", XmlWriteMode.WriteSchema);
-        return new TlogmParameters();
-    }
-
     [Fact]
     public void LoggerRowThenModemRow()
     {
-        TlogmParameters p = Read(new[] { "TlogM", "COM3", "9600", "8", "2", "Even", "1500" },
-                                 new[] { "DigicomUsbWaveGprsM", "COM 12", "115200", "7", "1", "Mark", "3000" });
+        TlogmParameters p = Settings.WriteLines(new[] { "TlogM", "COM3", "9600", "8", "2", "Even", "1500" },
+                                               new[] { "DigicomUsbWaveGprsM", "COM 12", "115200", "7", "1", "Mark", "3000" });
         Assert.Equal("3", p.TlogmPort);
         Assert.Equal("9600", p.TlogmBaudRate);
         Assert.Equal(TlogmParameters.DataStopBit.StopBit_2, p.TlogmStopBit);
@@ -31,8 +21,8 @@ public class TlogmParametersTests
     [Fact]
     public void UnknownValues_FallBack()
     {
-        TlogmParameters p = Read(new[] { "", "COM1", "9600", "8", "3", "Space", "1500" },
-                                 new[] { "Hayes", "COM2", "9600", "8", "", "", "1500" });
+        TlogmParameters p = Settings.WriteLines(new[] { "", "COM1", "9600", "8", "3", "Space", "1500" },
+                                               new[] { "Hayes", "COM2", "9600", "8", "", "", "1500" });
         Assert.Equal(TlogmParameters.DataStopBit.StopBit_1, p.TlogmStopBit);
         Assert.Equal(TlogmParameters.DataParity.Parity_None, p.TlogmParity);
         Assert.Equal(TlogmParameters.ModemTP.TlogM, p.ModemType);

@@ -39,3 +39,9 @@ CREATE TABLE IF NOT EXISTS CryptKeys (
   Id INT AUTO_INCREMENT PRIMARY KEY,
   CryptKey NVARCHAR(128) NOT NULL
 );
+
+-- The key and a first administrator: user "admin", password "admin" (encrypted with that key).
+INSERT IGNORE INTO CryptKeys (Id, CryptKey) VALUES (1, 'Tl0gM#26');
+INSERT IGNORE INTO Users (UserId, UserName, LoweredUserName, IsAnonymous) VALUES ('00000000-0000-0000-0000-000000000001', 'admin', 'admin', FALSE);
+INSERT IGNORE INTO Memberships (UserId, Password, PasswordFormat, Administrator, IsApproved, IsLockedOut, FailedPasswordAttemptCount, FailedPasswordAnswerAttemptCount)
+  VALUES ('00000000-0000-0000-0000-000000000001', 'g5RBMW3DaUI=', 1, TRUE, TRUE, FALSE, 0, 0);
