@@ -19,7 +19,10 @@ mysql tlogm_test < 004_TlogmBizLogic/src/TlogmData/Tlogm.sql
 
 if [ -z "${DISPLAY:-}" ]; then
   export DISPLAY=:99
-  [ -e /tmp/.X11-unix/X99 ] || (Xvfb :99 >/dev/null 2>&1 &)
+  if ! pgrep -x Xvfb >/dev/null; then
+    rm -f /tmp/.X99-lock /tmp/.X11-unix/X99
+    (Xvfb :99 >/dev/null 2>&1 &)
+  fi
 fi
 export MONO_IOMAP=all
 
