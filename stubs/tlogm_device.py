@@ -5,11 +5,12 @@ A plain stand-in, not the device: it makes a pseudo-terminal, links it as PORT (
 name TlogmIO opens in the working folder), keeps the slave open so the line outlives each client's
 Close, and answers like a Hayes device: the command echoed, CR LF, reply lines, then OK or ERROR.
 
-  tlogm_device.py PORT [--modem] [--pin] [--delay MS] [--sms ORIGINATOR:TEXT ...]
+  tlogm_device.py PORT [--modem] [--pin] [--delay MS] [--number N] [--sms ORIGINATOR:TEXT ...]
 
 --modem answers as a GSM modem (GSM and SMS connections); --pin starts its SIM waiting for the
 PIN; --delay is how long a call takes to connect and a reply SMS to arrive (longer than the SMS
-read wait); --sms puts messages in the modem's store at start.
+read wait); --number is the logger's number, the sender of its reply SMS; --sms puts messages
+in the modem's store at start.
 """
 import argparse, datetime, os, pty, re, select, signal, sys, time, tty
 
@@ -92,7 +93,7 @@ class Device:
         if lines is None:
             self.send("\r\nERROR\r\n")
         else:
-            self.send("".join("\r\n%s\r\n" % line for line in lines) + "\r\nOK\r\n")
+            self.send(("\r\n%s\r\n" % "\r\n".join(lines) if lines else "") + "\r\nOK\r\n")
 
     def later(self, function):
         self.timers.append((time.time() + self.args.delay / 1000.0, function))
@@ -183,7 +184,7 @@ def main():
     parser.add_argument("--modem", action="store_true")
     parser.add_argument("--pin", action="store_true")
     parser.add_argument("--delay", type=int, default=1500)
-    parser.add_argument("--number", default="+39333000111", help="the logger's telephone number")
+    parser.add_argument("--number", default="+39333000111")
     parser.add_argument("--sms", action="append", default=[])
     args = parser.parse_args()
 

@@ -26,9 +26,9 @@ Public Class TlogmIO
     Private vErrorMessage As String = ""
     ''' <summary>
     ''' The first index is ModemType (0 to 3) and the second is CommandType (0 to 80, SetEscape
-    ''' being 79 and DeleteRangeTimeMeter 80). Logger commands are filled only in the TlogM row and GSM commands only in the
-    ''' three modem rows; SetEscape is in every row. Any entry not set by InizializzaComandiAT stays
-    ''' Nothing.
+    ''' being 79 and DeleteRangeTimeMeter 80). Logger commands are filled only in the TlogM row and
+    ''' GSM commands only in the three modem rows; SetEscape is in every row. Any entry not set by
+    ''' InizializzaComandiAT stays Nothing.
     ''' </summary>
     Private arCommandAt(3, 80) As String
     Private components As System.ComponentModel.IContainer

@@ -107,7 +107,7 @@ Public Class TlogmIOTests
             Assert.Equal(TlogmStatus.Ready, Io.Status)
             Dim Reply As String = Io.GetFirmwareVersion()
             Assert.True(Io.ResponseOk, Reply)
-            Assert.Contains("2.1", Reply)
+            Assert.Equal("2.1" & vbCrLf & "ACK", Reply)
             Io.CloseComm()
         End Using
     End Sub
