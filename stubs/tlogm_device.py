@@ -16,7 +16,7 @@ import argparse, datetime, os, pty, re, select, signal, sys, time, tty
 
 
 class Logger:
-    """The logger's command set: AT+NAME=value stores, AT+NAME=i,value stores entry i,
+    """The logger's command set: a bare AT answers OK, AT+NAME=value stores, AT+NAME=i,value stores entry i,
     AT+NAME=? or AT+NAME reads back, ...=! clears; AT+DT keeps a clock, AT+VER a version."""
 
     def __init__(self):
@@ -25,6 +25,8 @@ class Logger:
 
     def run(self, cmd):
         """Returns the reply lines, or None for ERROR."""
+        if cmd == "AT":
+            return []
         m = re.fullmatch(r"AT\+([A-Z]+)(?:=(.*))?", cmd)
         if not m:
             return None

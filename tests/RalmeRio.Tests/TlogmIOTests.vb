@@ -13,6 +13,8 @@ Public Class TlogmIOTests
             Assert.Equal("2.1", Io.GetFirmwareVersion())
             Assert.True(Io.ResponseOk)
             Assert.Equal("TLOGM0001", Io.GetID())
+            Assert.Equal("", Io.ModulePresence())
+            Assert.True(Io.ResponseOk)
 
             Dim Clock As New DateTime(2026, 3, 4, 5, 6, 7)
             Io.SetClock(Clock)
@@ -26,7 +28,7 @@ Public Class TlogmIOTests
     End Sub
 
     <Fact>
-    Public Sub Rs232_DeleteRangeTimeMeterKeepsTheMailServer()
+    Public Sub Rs232_DeleteAndResetRangeTimeMeterKeepTheMailServer()
         Using New Device(22)
             Dim Io As New TlogmIO(ConnectionType.RS232)
             Io.OpenComm()
@@ -37,6 +39,10 @@ Public Class TlogmIOTests
             Assert.True(Io.ResponseOk)
             Assert.Equal("", Io.GetRangeTimeMeter())
             Assert.Equal("log@example.org,smtp.example.org", Io.GetServerMailConfiguration())
+            Io.SetRangeTimeMeter(New DateTime(2026, 1, 1, 4, 10, 0), New DateTime(2026, 1, 1, 5, 20, 0))
+            Io.ResetRangeTimeMeter()
+            Assert.True(Io.ResponseOk)
+            Assert.Equal("", Io.GetRangeTimeMeter())
             Io.CloseComm()
         End Using
     End Sub
