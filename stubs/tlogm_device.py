@@ -16,8 +16,9 @@ import argparse, datetime, os, pty, re, select, signal, sys, time, tty
 
 
 class Logger:
-    """The logger's command set: a bare AT answers OK, AT+NAME=value stores, AT+NAME=i,value stores entry i,
-    AT+NAME=? or AT+NAME reads back, ...=! clears; AT+DT keeps a clock, AT+VER a version."""
+    """The logger's command set: a bare AT answers OK, AT+NAME=value stores, AT+NAME=i,value
+    stores entry i, AT+NAME=? or AT+NAME reads back, ...=! clears; AT+DT keeps a clock, AT+VER a
+    version."""
 
     def __init__(self):
         self.store = {"ID": "TLOGM0001"}
