@@ -284,6 +284,12 @@ public class Parameters
     {
         if (DirApp == "")
             DirApp = Convert.ToString(new DirectoryInfo(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData))));
+        if (!Directory.Exists(DirApp + "\\ECVCON_Configurator"))
+            Directory.CreateDirectory(DirApp + "\\ECVCON_Configurator");
+
+        if (!File.Exists(DirApp + "\\ECVCON_Configurator\\Parameters.xml"))
+            CreateParametersFileXML();
+
         DataTable dtConfig = new DataTable();
         dtConfig.ReadXml(DirApp + "\\ECVCON_Configurator\\Parameters.xml");
         if (dtConfig.Rows.Count > 0)

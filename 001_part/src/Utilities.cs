@@ -82,7 +82,9 @@ public class Utilities
         MemoryStream m = new MemoryStream(Convert.FromBase64String(data));
         CryptoStream c = new CryptoStream(m, des.CreateDecryptor(), CryptoStreamMode.Read);
         StreamReader r = new StreamReader(c);
-        string msg = r.ReadLine();
+        // EncryptString ends the text with WriteLine's line break: drop that one, keep the rest.
+        string msg = r.ReadToEnd();
+        if (msg.EndsWith("\n")) msg = msg.Remove(msg.Length - (msg.EndsWith("\r\n") ? 2 : 1));
         r.Close();
         c.Close();
         m.Close();

@@ -283,9 +283,10 @@ Public Class TlogmIO
                 arCommandAt(vModemType, 73), ControlChars.Cr)
         If Not Result.Contains("OK") Then Return Result
 
-        ' Only a dial reply containing "ERROR" stops here. Anything else, including an empty read,
-        ' goes on to wait for the connect result.
+        ' A dial reply containing "ERROR", or already holding the final dial result, stops here.
+        ' Anything else, including an empty read, goes on to wait for the connect result.
         Result = ResponseAtCommand(vModemType, CommandType.ModemDialing, arCommandAt(vModemType, 76).Replace("@TelephoneNumber", TelephoneNumber), ControlChars.Cr)
+        If Result.Contains("CONNECT") Or Result.Contains("BUSY") Or Result.Contains("NO ANSWER") Or Result.Contains("NO CARRIER") Then Return Result
 
         If Not Result.Contains("ERROR") Then
             StrDialing = ""
@@ -581,7 +582,7 @@ Public Class TlogmIO
     ''' A timeout of -1 selects the configured wait for the current connection type; any other value
     ''' is used as milliseconds. For GSM the meter-list wait is five times the normal one, e.g. a
     ''' TimeoutGSM of 2000 gives 10000 ms. The sleep is the only wait: the byte count is taken once,
-    ''' after it.
+    ''' after it. A failed port test or byte count gives 0, as when nothing arrived.
     ''' </summary>
     Private Function InBufferCount(ByVal timeout As Integer) As Integer
 
@@ -605,11 +606,11 @@ Public Class TlogmIO
                 Thread.Sleep(timeout)
                 Return moRS232.InBufferCount
             Catch ex As System.Exception
-                Return "Error on readPort: " & ex.Message
+                Return 0
             End Try
         End If
 
-        Return "Error on readPort"
+        Return 0
 
     End Function
 
@@ -1007,15 +1008,15 @@ Public Class TlogmIO
                     Return "OK"
                 End If
 
-                If BufferString.IndexOf("+CPIN: SIM PIN") > -1 Then
+                If BufferString.IndexOf("+CPIN: SIM PIN") > -1 And BufferString.IndexOf("+CPIN: SIM PIN2") = -1 Then
                     Return cu.textTranslate("ERRORE: richiesto codice PIN", Param.LanguageID)
                 End If
 
-                If BufferString.IndexOf("+CPIN:SIM PUK") > -1 Then
+                If BufferString.IndexOf("+CPIN: SIM PUK") > -1 Then
                     Return cu.textTranslate("ERRORE: richiesto codice PUK", Param.LanguageID)
                 End If
 
-                If BufferString.IndexOf("ERROR: +CPIN:SIM PIN2") > -1 Then
+                If BufferString.IndexOf("+CPIN: SIM PIN2") > -1 Then
                     Return cu.textTranslate("ERRORE: richiesto codice PIN2", Param.LanguageID)
                 End If
 
@@ -1642,7 +1643,7 @@ Public Class TlogmIO
         ' AT+CMGD is sent over the serial line whatever the connection type; see the two-argument
         ' ResponseAtCommand.
         Return CleanResponse(ResponseAtCommand(arCommandAt(vModemType, CommandType.DeleteMessage) & Index,
-                                               ControlChars.Cr), arCommandAt(ModemType.TlogM, CommandType.DeleteMessage) & Index)
+                                               ControlChars.Cr), arCommandAt(vModemType, CommandType.DeleteMessage) & Index)
     End Function
 
     Public Function DeleteTelephoneNumber(ByVal Index As String) As String

@@ -59,6 +59,7 @@ Public Class TlogmIOTests
             Io.CloseComm()
             Assert.Equal("Error on Write to RS232", Io.GetFirmwareVersion())
             Assert.False(Io.ResponseOk)
+            Assert.Equal("", Io.ReadBuffer(100))
         End Using
     End Sub
 
@@ -89,6 +90,16 @@ Public Class TlogmIOTests
             Assert.True(Io.ResponseOk)
             Assert.Contains("OK", Io.SconnettiModemRemoto())
             Assert.Contains("ERROR", Io.GetFirmwareVersion())
+            Io.CloseComm()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Gsm_CallConnectedWithinTheDialRead_ReturnsTheConnect()
+        Using New Device(29, "--modem", "--delay", "100")
+            Dim Io As New TlogmIO(ConnectionType.GSM)
+            Io.OpenComm()
+            Assert.Contains("CONNECT", Io.ConnettiModemRemoto("0612345678"))
             Io.CloseComm()
         End Using
     End Sub

@@ -41,5 +41,6 @@ public class UtilitiesTests
         string secret = cu.EncryptString("password", "K3y!2026");
         Assert.NotEqual("password", secret);
         Assert.Equal("password", cu.DecryptString(secret, "K3y!2026"));
+        Assert.Equal("line 1\r\nline 2", cu.DecryptString(cu.EncryptString("line 1\r\nline 2", "K3y!2026"), "K3y!2026"));
     }
 }
