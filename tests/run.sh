@@ -15,7 +15,7 @@ CREATE DATABASE tlogm_test;
 CREATE USER IF NOT EXISTS 'tlogm'@'localhost' IDENTIFIED BY 'tlogm';
 GRANT ALL ON tlogm_test.* TO 'tlogm'@'localhost';
 SQL
-mysql tlogm_test < 004_TlogmBizLogic/src/TlogmData/Tlogm.sql
+mysql tlogm_test < TlogmBizLogic/src/TlogmData/Tlogm.sql
 
 if [ -z "${DISPLAY:-}" ]; then
   export DISPLAY=:99

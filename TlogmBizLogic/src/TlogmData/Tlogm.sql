@@ -1,4 +1,4 @@
--- Schema of the Tlogm database (MariaDB), with the types the comments in 005_part name.
+-- Schema of the Tlogm database (MariaDB), with the types the comments of the record classes name.
 CREATE TABLE IF NOT EXISTS Users (
   UserId CHAR(36) NOT NULL PRIMARY KEY,
   UserName NVARCHAR(256) NOT NULL UNIQUE,
