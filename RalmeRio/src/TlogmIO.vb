@@ -225,7 +225,7 @@ Public Class TlogmIO
 
         InizializzaComandiAT()
 
-        vSimStatus = ResponseAtCommand(vModemType, CommandType.SimStatus, arCommandAt(vModemType, 60), ControlChars.Cr)
+        vSimStatus = ResponseAtCommand(vModemType, CommandType.SimStatus, arCommandAt(vModemType, CommandType.SimStatus), ControlChars.Cr)
         ' ResponseSimStatus returns exactly "OK" only for +CPIN: READY, so any other reply,
         ' translated or not, fails here.
         If vSimStatus <> "OK" Then
@@ -233,13 +233,13 @@ Public Class TlogmIO
             Return False
         End If
 
-        vSimRegNetwork = ResponseAtCommand(vModemType, CommandType.SimRegistrataAllaRete, arCommandAt(vModemType, 61), ControlChars.Cr)
+        vSimRegNetwork = ResponseAtCommand(vModemType, CommandType.SimRegistrataAllaRete, arCommandAt(vModemType, CommandType.SimRegistrataAllaRete), ControlChars.Cr)
         If vSimRegNetwork <> "OK" Then
             vErrorMessage = vSimRegNetwork
             Return False
         End If
 
-        vGsmOperatorCode = ResponseAtCommand(vModemType, CommandType.IdGsmOperator, arCommandAt(vModemType, 62), ControlChars.Cr)
+        vGsmOperatorCode = ResponseAtCommand(vModemType, CommandType.IdGsmOperator, arCommandAt(vModemType, CommandType.IdGsmOperator), ControlChars.Cr)
         If vGsmOperatorCode.IndexOf("OK") = -1 Then
             vErrorMessage = vGsmOperatorCode
             Return False
@@ -248,7 +248,7 @@ Public Class TlogmIO
             vGsmOperatorCode = vGsmOperatorCode.Remove(0, 3)
         End If
 
-        vQualityOfSignal = ResponseAtCommand(vModemType, CommandType.SignalQuality, arCommandAt(vModemType, 63), ControlChars.Cr)
+        vQualityOfSignal = ResponseAtCommand(vModemType, CommandType.SignalQuality, arCommandAt(vModemType, CommandType.SignalQuality), ControlChars.Cr)
         If vQualityOfSignal.IndexOf("OK") = -1 Then
             vErrorMessage = vQualityOfSignal
             Return False
@@ -277,15 +277,15 @@ Public Class TlogmIO
         ' dialing.
         If vTlogmStatus = TlogmStatus.NotReady Then Return "Modem chiamante non connesso o non presente"
 
-        ' AT+CBST=0,0,1 (entry 73) sets the data bearer before the dial. A reply without "OK" is
-        ' returned as it is, and no call is made.
+        ' AT+CBST=0,0,1 sets the data bearer before the dial. A reply without "OK" is returned as
+        ' it is, and no call is made.
         Result = ResponseAtCommand(vModemType, CommandType.ConnectionTypeModemMultistandardV32,
-                arCommandAt(vModemType, 73), ControlChars.Cr)
+                arCommandAt(vModemType, CommandType.ConnectionTypeModemMultistandardV32), ControlChars.Cr)
         If Not Result.Contains("OK") Then Return Result
 
         ' A dial reply containing "ERROR", or already holding the final dial result, stops here.
         ' Anything else, including an empty read, goes on to wait for the connect result.
-        Result = ResponseAtCommand(vModemType, CommandType.ModemDialing, arCommandAt(vModemType, 76).Replace("@TelephoneNumber", TelephoneNumber), ControlChars.Cr)
+        Result = ResponseAtCommand(vModemType, CommandType.ModemDialing, arCommandAt(vModemType, CommandType.ModemDialing).Replace("@TelephoneNumber", TelephoneNumber), ControlChars.Cr)
         If Result.Contains("CONNECT") Or Result.Contains("BUSY") Or Result.Contains("NO ANSWER") Or Result.Contains("NO CARRIER") Then Return Result
 
         If Not Result.Contains("ERROR") Then
@@ -340,7 +340,7 @@ Public Class TlogmIO
             End Try
 
             Thread.Sleep(500)
-            Return ResponseAtCommand(vModemType, CommandType.DisconnectModem, arCommandAt(vModemType, 77), ControlChars.Cr)
+            Return ResponseAtCommand(vModemType, CommandType.DisconnectModem, arCommandAt(vModemType, CommandType.DisconnectModem), ControlChars.Cr)
         End If
 
         Return "Error on Disconnect Modem"
@@ -397,7 +397,7 @@ Public Class TlogmIO
             ' every early Return.
             EseguiCntMsgArrivo = False
 
-            Result1CurrentMessageFormat = ResponseAtCommand(vModemType, CommandType.GetCurrentMessageFormat, arCommandAt(vModemType, 64), ControlChars.Cr)
+            Result1CurrentMessageFormat = ResponseAtCommand(vModemType, CommandType.GetCurrentMessageFormat, arCommandAt(vModemType, CommandType.GetCurrentMessageFormat), ControlChars.Cr)
             ' The parsers' Italian error texts contain "ERRORE", which includes "ERROR", so they
             ' stop the send here as well.
             If Result1CurrentMessageFormat.Contains("ERROR") Then Return Result1CurrentMessageFormat
@@ -405,12 +405,12 @@ Public Class TlogmIO
             ' Imposto il Formato del Messaggio su Text se PDU
             If Result1CurrentMessageFormat = "PDU" Then
 
-                Result2SetCurrentMessageFormat = ResponseAtCommand(vModemType, CommandType.SetCurrentMessageFormat, arCommandAt(vModemType, 65), ControlChars.Cr)
+                Result2SetCurrentMessageFormat = ResponseAtCommand(vModemType, CommandType.SetCurrentMessageFormat, arCommandAt(vModemType, CommandType.SetCurrentMessageFormat), ControlChars.Cr)
                 If Result2SetCurrentMessageFormat.Contains("ERROR") Then Return Result2SetCurrentMessageFormat
 
                 ' AT&W stores the text-mode setting in the modem profile, so later sends find
                 ' "Text" and skip these two commands.
-                Result3SaveConfiguration = ResponseAtCommand(vModemType, CommandType.SaveConfiguration, arCommandAt(vModemType, 66), ControlChars.Cr)
+                Result3SaveConfiguration = ResponseAtCommand(vModemType, CommandType.SaveConfiguration, arCommandAt(vModemType, CommandType.SaveConfiguration), ControlChars.Cr)
                 If Result3SaveConfiguration.Contains("ERROR") Then Return Result3SaveConfiguration
 
             End If
@@ -418,21 +418,21 @@ Public Class TlogmIO
             ' AT+CNMI=1,1 makes the modem report each newly stored SMS with an unsolicited +CMTI
             ' line. CntMessaggiInArrivo relies on that line to find the reply.
             ResultListMessages = ResponseAtCommand(vModemType, CommandType.ReceiptMessageEnabled,
-                arCommandAt(vModemType, 72), ControlChars.Cr)
+                arCommandAt(vModemType, CommandType.ReceiptMessageEnabled), ControlChars.Cr)
             If ResultListMessages.Contains("ERROR") Then Return ResultListMessages
 
             ' Setto il messaggio da inviare
             Result = ResponseAtCommand(vModemType, CommandType.DestinationMessage,
-                arCommandAt(vModemType, 67) & Convert.ToChar(34).ToString & Destinazione & Convert.ToChar(34).ToString, ControlChars.Cr)
+                arCommandAt(vModemType, CommandType.DestinationMessage) & Convert.ToChar(34).ToString & Destinazione & Convert.ToChar(34).ToString, ControlChars.Cr)
             ' The text may follow only after AT+CMGS="number" has been answered with the ">"
             ' prompt. The text is then written with Ctrl-Z (Chr 26) as terminator instead of CR,
-            ' which ends the body in text mode. Entry 68 is empty for the GSM modems, so only
-            ' Testo is sent.
+            ' which ends the body in text mode. The SendMessage entry is empty for the GSM modems,
+            ' so only Testo is sent.
             If Result.Contains("ERROR") Then Return Result
 
             ' Invio il messaggio
             ResultSend = ResponseAtCommand(vModemType, CommandType.SendMessage,
-                arCommandAt(vModemType, 68) & Testo, Convert.ToChar(26).ToString)
+                arCommandAt(vModemType, CommandType.SendMessage) & Testo, Convert.ToChar(26).ToString)
             If ResultSend.IndexOf("ERROR") > -1 Or ResultSend.IndexOf("NAK") > -1 Then
 
             End If
@@ -456,7 +456,7 @@ Public Class TlogmIO
     Public Function ReadMessage(ByVal IndMessage As String) As String
 
         Return ResponseAtCommand(vModemType, CommandType.ReadMessage,
-            arCommandAt(vModemType, 69) & IndMessage, ControlChars.Cr)
+            arCommandAt(vModemType, CommandType.ReadMessage) & IndMessage, ControlChars.Cr)
 
     End Function
 
@@ -466,7 +466,7 @@ Public Class TlogmIO
     Public Function ReadAllMessage() As String
 
         Return ResponseAtCommand(vModemType, CommandType.ReadAllMessages,
-            arCommandAt(vModemType, 70), ControlChars.Cr)
+            arCommandAt(vModemType, CommandType.ReadAllMessages), ControlChars.Cr)
 
     End Function
 
@@ -1372,8 +1372,8 @@ Public Class TlogmIO
 
     ''' <summary>
     ''' Takes a notification of the form +CMTI: "storage",index. It reads that message with
-    ''' AT+CMGR=index (entry 69) and then deletes it with AT+CMGD=index (entry 71). Everything after
-    ''' `",` is used as the index as it stands. An empty result tells the caller to keep waiting.
+    ''' AT+CMGR=index and then deletes it with AT+CMGD=index. Everything after `",` is used as the
+    ''' index as it stands. An empty result tells the caller to keep waiting.
     ''' </summary>
     Private Function LeggiMessaggioInArrivo(ByVal ModemType As ModemType, ByVal BufferString As String) As String
         Dim Result As String = ""
@@ -1388,9 +1388,9 @@ Public Class TlogmIO
 
                     If BufferString.Length > 0 Then
                         Result = ResponseAtCommand(vModemType, CommandType.ReadMessage,
-                            arCommandAt(vModemType, 69) & BufferString, ControlChars.Cr)
+                            arCommandAt(vModemType, CommandType.ReadMessage) & BufferString, ControlChars.Cr)
                         ' Cancello il Messaggio per evitare l'overf del buf di lettura del modem
-                        ResponseAtCommand(vModemType, CommandType.DeleteMessage, arCommandAt(vModemType, 71) & BufferString, ControlChars.Cr)
+                        ResponseAtCommand(vModemType, CommandType.DeleteMessage, arCommandAt(vModemType, CommandType.DeleteMessage) & BufferString, ControlChars.Cr)
                     End If
                 End If
         End Select
@@ -2148,14 +2148,8 @@ Public Class TlogmIO
 
     ''' <summary>
     ''' The order of the members fixes their values, and those values are the second index of
-    ''' arCommandAt. Members after the explicit 48 keep counting from it, so SimStatus is 60,
-    ''' SimRegistrataAllaRete 61, IdGsmOperator 62, SignalQuality 63, GetCurrentMessageFormat 64,
-    ''' SetCurrentMessageFormat 65, SaveConfiguration 66, DestinationMessage 67, SendMessage 68,
-    ''' ReadMessage 69, ReadAllMessages 70, DeleteMessage 71, ReceiptMessageEnabled 72,
-    ''' ConnectionTypeModemMultistandardV32 73, ModemDialing 76, DisconnectModem 77 and SetEscape
-    ''' 79. The GSM code uses those numbers as literals, so inserting or moving a member shifts
-    ''' every literal lookup. DeleteRangeTimeMeter, after SetEscape, is 80, the upper bound of
-    ''' arCommandAt; a further member needs a larger one.
+    ''' arCommandAt. DeleteRangeTimeMeter, after SetEscape, is 80, the upper bound of arCommandAt;
+    ''' a further member needs a larger one.
     ''' </summary>
     Public Enum CommandType
         ' Comandi globali
