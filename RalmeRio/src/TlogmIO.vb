@@ -323,8 +323,6 @@ Public Class TlogmIO
     Public Function SconnettiModemRemoto() As String
         ' Returns the parsed ATH reply, or the fixed error text when the port test or the escape
         ' write fails.
-        Dim Result As String
-
         ClearTxRxBuffers()
 
         If TestConnRs232() Then
@@ -334,7 +332,7 @@ Public Class TlogmIO
                 moRS232.Write("+++")
                 ' The text of this 2 s read is discarded. Together with the 500 ms sleep, it gives
                 ' the modem time to leave data mode before ATH is sent.
-                Result = ReadBuffer(2000)
+                ReadBuffer(2000)
             Catch ex As Exception
                 Return "Error on Disconnect Modem"
             End Try
@@ -423,7 +421,7 @@ Public Class TlogmIO
 
             ' Setto il messaggio da inviare
             Result = ResponseAtCommand(vModemType, CommandType.DestinationMessage,
-                arCommandAt(vModemType, CommandType.DestinationMessage) & Convert.ToChar(34).ToString & Destinazione & Convert.ToChar(34).ToString, ControlChars.Cr)
+                arCommandAt(vModemType, CommandType.DestinationMessage) & Chr(34) & Destinazione & Chr(34), ControlChars.Cr)
             ' The text may follow only after AT+CMGS="number" has been answered with the ">"
             ' prompt. The text is then written with Ctrl-Z (Chr 26) as terminator instead of CR,
             ' which ends the body in text mode. The SendMessage entry is empty for the GSM modems,
@@ -432,7 +430,7 @@ Public Class TlogmIO
 
             ' Invio il messaggio
             ResultSend = ResponseAtCommand(vModemType, CommandType.SendMessage,
-                arCommandAt(vModemType, CommandType.SendMessage) & Testo, Convert.ToChar(26).ToString)
+                arCommandAt(vModemType, CommandType.SendMessage) & Testo, Chr(26))
             If ResultSend.IndexOf("ERROR") > -1 Or ResultSend.IndexOf("NAK") > -1 Then
 
             End If
@@ -497,14 +495,6 @@ Public Class TlogmIO
                     If CntByteInBuffer > 0 Then
                         moRS232.Read(CntByteInBuffer)
                         Result &= moRS232.InputStreamString
-
-                        Dim LocalListFoldersPath() As String = {Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)}
-
-                        Dim mydir As New DirectoryInfo(Path.Combine(LocalListFoldersPath))
-
-                        Dim myFile As String = Convert.ToString(mydir) & "\ECVCON_Configurator\LogTlogm.txt"
-                        Dim MyString As String = ""
-
                     Else
                         CntContinua = False
                     End If
@@ -801,7 +791,6 @@ Public Class TlogmIO
     ''' SmsReadingsNumber or any parse failure ends in the "feedback sms not received" text.
     ''' </summary>
     Private Function CntMessaggiInArrivo() As String
-        Dim Result As String
         Dim CntTentativi As Integer
         Dim Trec As Integer
 
@@ -809,7 +798,7 @@ Public Class TlogmIO
 
         Try
 
-            Trec = Convert.ToInt32(Param.SmsReadingsNumber)
+            Trec = Param.SmsReadingsNumber
 
             Do While CntTentativi <= Trec
 
@@ -829,8 +818,7 @@ Public Class TlogmIO
                         Sms.Body = GetBody(vModemType, BufferString)
                         Sms.TimeStamp = GetTimeStamp(vModemType, BufferString)
 
-                        Result = Sms.Body
-                        Return Result
+                        Return Sms.Body
 
                     End If
                 End If
@@ -841,10 +829,7 @@ Public Class TlogmIO
             Loop
 
         Catch ex As Exception
-            CntTentativi = Trec + 1
-            Result = "ERROR: feedback sms not received: " & ex.Message
-
-            Return Result
+            Return "ERROR: feedback sms not received: " & ex.Message
         End Try
 
         Return "ERROR: feedback sms not received"
@@ -1450,12 +1435,10 @@ Public Class TlogmIO
                         BufferString = BufferString.Remove(BufferString.IndexOf("+"))
 
                         Try
-                            Dim date1 As DateTime = New DateTime(CInt("20" & BufferString.Substring(0, 2)),
-                                                                 CInt(BufferString.Substring(3, 2)), CInt(BufferString.Substring(6, 2)),
-                                                                 CInt(BufferString.Substring(9, 2)), CInt(BufferString.Substring(12, 2)),
-                                                                 CInt(BufferString.Substring(15, 2)))
-
-                            Result = date1
+                            Result = New DateTime(CInt("20" & BufferString.Substring(0, 2)),
+                                                  CInt(BufferString.Substring(3, 2)), CInt(BufferString.Substring(6, 2)),
+                                                  CInt(BufferString.Substring(9, 2)), CInt(BufferString.Substring(12, 2)),
+                                                  CInt(BufferString.Substring(15, 2)))
 
                         Catch ex As Exception
                             Result = Nothing
@@ -1668,9 +1651,8 @@ Public Class TlogmIO
                     Dim Year As Integer = 2000 + Convert.ToInt32(GetClock.Substring(9, 2))
                     Dim Month As Integer = Convert.ToInt32(GetClock.Substring(12, 2))
                     Dim Day As Integer = Convert.ToInt32(GetClock.Substring(15, 2))
-                    Dim NewDt As DateTime = New DateTime(Year, Month, Day, Hh, Mi, Ss)
 
-                    GetClock = NewDt.ToString
+                    GetClock = New DateTime(Year, Month, Day, Hh, Mi, Ss).ToString
                 End If
             End If
 
