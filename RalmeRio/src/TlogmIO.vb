@@ -43,7 +43,7 @@ Public Class TlogmIO
     ''' multiplies the default GSM wait by five.
     ''' </summary>
     Private vCmdCntList As Boolean = False
-    Private vOpenConnErroreCode As Integer
+    Private vOpenConnErrorCode As Integer
     Private Param As New Parameters
     Dim cu As New Utilities
 
@@ -133,7 +133,7 @@ Public Class TlogmIO
 
     ReadOnly Property OpenConnErrorCode() As Integer
         Get
-            Return vOpenConnErroreCode
+            Return vOpenConnErrorCode
         End Get
     End Property
 
@@ -153,7 +153,7 @@ Public Class TlogmIO
     Public Sub OpenComm()
 
         vErrorMessage = ""
-        vOpenConnErroreCode = 0
+        vOpenConnErrorCode = 0
 
         Try
             Dim Settings As CntConnectionRs232 = PortSettings()
@@ -169,23 +169,23 @@ Public Class TlogmIO
             End With
         Catch oEx As System.Exception
             vErrorMessage = oEx.Message
-            vOpenConnErroreCode = 1
+            vOpenConnErrorCode = 1
             Return
         End Try
 
         If vConnectionType <> ConnectionType.RS232 Then vModemType = CType(New TlogmParameters().ModemType, ModemType)
         vTlogmStatus = TlogmStatus.Ready
-        StartThread(vConnectionType)
-        If vTlogmStatus = TlogmStatus.NotReady Then vOpenConnErroreCode = 2
+        CheckSim(vConnectionType)
+        If vTlogmStatus = TlogmStatus.NotReady Then vOpenConnErrorCode = 2
 
     End Sub
 
     ''' <summary>
     ''' Only GSM and SMS need a registered SIM, and a failed check closes the port.
     ''' </summary>
-    Private Sub StartThread(ByVal vConnectionType As ConnectionType)
+    Private Sub CheckSim(ByVal Connection As ConnectionType)
 
-        If vConnectionType = RalmeRio.TlogmIO.ConnectionType.GSM Or vConnectionType = RalmeRio.TlogmIO.ConnectionType.SMS Then
+        If Connection = RalmeRio.TlogmIO.ConnectionType.GSM Or Connection = RalmeRio.TlogmIO.ConnectionType.SMS Then
             If Not RegistraGsm() Then
                 ' CloseComm clears ErrorMessage; the failed check's text is kept.
                 Dim RegistraGsmError As String = vErrorMessage
@@ -618,7 +618,7 @@ Public Class TlogmIO
         Dim Contatore As Integer
         ' The caller's type is saved here and restored in every branch before sending, so port
         ' settings and timeouts still follow the original mode.
-        Dim ConnectionType = vConnectionType
+        Dim CallerConnectionType = vConnectionType
 
         ' A message delete (AT+CMGD) always takes the serial path, even in SMS mode, so it acts on
         ' the modem attached to the port instead of being wrapped in an SMS.
@@ -636,18 +636,18 @@ Public Class TlogmIO
 
         Select Case vConnectionType
             Case ConnectionType.RS232, ConnectionType.GSM
-                vConnectionType = ConnectionType
+                vConnectionType = CallerConnectionType
                 Return AttemptResponseFromRs232(FullCommandAt, CntChars, Contatore)
 
             Case ConnectionType.SMS
-                vConnectionType = ConnectionType
+                vConnectionType = CallerConnectionType
                 ' The command text plus its terminator becomes the message body. CleanResponse
                 ' then looks for "ACK" instead of "OK" in the reply.
                 Return SendTextMessage(vTelephoneNumber, FullCommandAt & CntChars, True)
 
             Case Else
                 vResponseOk = False
-                vConnectionType = ConnectionType
+                vConnectionType = CallerConnectionType
                 Return "ERROR: Invalid ConnectionType"
         End Select
 
@@ -792,15 +792,15 @@ Public Class TlogmIO
     ''' </summary>
     Private Function CntMessaggiInArrivo() As String
         Dim CntTentativi As Integer
-        Dim Trec As Integer
+        Dim SmsReadingsNumber As Integer
 
         CntTentativi = 0
 
         Try
 
-            Trec = Param.SmsReadingsNumber
+            SmsReadingsNumber = Param.SmsReadingsNumber
 
-            Do While CntTentativi <= Trec
+            Do While CntTentativi <= SmsReadingsNumber
 
                 Dim BufferString As String = ReadBuffer(-1)
 
@@ -2004,12 +2004,11 @@ Public Class TlogmIO
 
     ''' <summary>
     ''' On failure this returns the command name without "AT+" and without arguments:
-    ''' "AT+GSMLIST=2,?" gives "GSMLIST" and "AT+VER" gives "VER". On success it returns empty. The
-    ''' parameter shadows the field of the same name.
+    ''' "AT+GSMLIST=2,?" gives "GSMLIST" and "AT+VER" gives "VER". On success it returns empty.
     ''' </summary>
-    Private Function ErrorTypeFunction(ByVal CommandAT As String, ByVal vResponseOk As Boolean) As String
+    Private Function ErrorTypeFunction(ByVal CommandAT As String, ByVal Ok As Boolean) As String
 
-        If Not vResponseOk Then
+        If Not Ok Then
             If CommandAT.IndexOf("=") > -1 Then
                 CommandAT = CommandAT.Remove(CommandAT.IndexOf("="))
             End If
