@@ -117,8 +117,7 @@ public class Parameters
 
     private void GetParameters()
     {        
-        DirectoryInfo dirInfo = new DirectoryInfo(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)));
-        DirApp = Convert.ToString(dirInfo);
+        DirApp = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData);
         if (!Directory.Exists(DirApp + "\\ECVCON_Configurator"))
             Directory.CreateDirectory(DirApp + "\\ECVCON_Configurator");
 
@@ -283,7 +282,7 @@ public class Parameters
     private void SetParameters(String ColumnName)
     {
         if (DirApp == "")
-            DirApp = Convert.ToString(new DirectoryInfo(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData))));
+            DirApp = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData);
         if (!Directory.Exists(DirApp + "\\ECVCON_Configurator"))
             Directory.CreateDirectory(DirApp + "\\ECVCON_Configurator");
 

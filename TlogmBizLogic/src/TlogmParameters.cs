@@ -36,8 +36,7 @@ public class TlogmParameters
     private void GetParameters()
     {
         DataTable dt = new DataTable();
-        DirectoryInfo dirInfo = new DirectoryInfo(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)));
-        DirApp = Convert.ToString(dirInfo);
+        DirApp = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData);
         if (Directory.Exists(DirApp + "\\ECVCON_Configurator"))
         {
             if (File.Exists(DirApp + "\\ECVCON_Configurator\\ECVCON_Parameters.xml"))

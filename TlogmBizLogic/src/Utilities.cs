@@ -8,7 +8,6 @@ public class Utilities
 {
     public string textTranslate(string Message, int languageID)
     {
-        Parameters myparam = new Parameters();
         DataTable dtLanguages = new DataTable();
         try
         {
@@ -19,7 +18,7 @@ public class Utilities
                 {
                     if (languageID == Convert.ToInt32(dr[0]))
                     {
-                        return sentenceTraslated("tbl_" + dr[1].ToString() + ".xml", Message);
+                        return sentenceTranslated("tbl_" + dr[1].ToString() + ".xml", Message);
                     }
                 }
             }
@@ -30,7 +29,7 @@ public class Utilities
         return Message;
     }
 
-    private string sentenceTraslated(String file, String message)
+    private string sentenceTranslated(String file, String message)
     {
         DataTable dtItalianLanguage = new DataTable();        
         if (File.Exists("tbl_Italiano.xml"))
