@@ -6,7 +6,7 @@ using System;
 /// </summary>
 public class Memberships
 {
-    #region Memebers
+    #region Members
 
     /// <summary>
     /// Comments on each field name the column's database type and length; nothing here enforces

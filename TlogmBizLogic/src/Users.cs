@@ -3,7 +3,7 @@
 /// </summary>
 public class Users
 {
-    #region Memebers
+    #region Members
 
     /// <summary>
     /// Nothing in this type ties UserId to a Memberships record; any matching of the two is done by

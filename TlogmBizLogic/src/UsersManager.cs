@@ -15,8 +15,8 @@ public class UsersManager
     }
     public UsersCollection GetAll()
     {
-        UsersData Users = new UsersData();
-        return Users.GetAll();
+        UsersData SUsers = new UsersData();
+        return SUsers.GetAll();
     }
 
 

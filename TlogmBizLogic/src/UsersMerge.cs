@@ -4,7 +4,7 @@
 /// </summary>
 public class UsersMerge
 {
-    #region Memebers
+    #region Members
 
     /// <summary>
     /// Every field is typed object, so values keep whatever type the reader supplied, including

@@ -17,24 +17,24 @@ public class UsersMergeManager
     }
     public UsersMergeCollection GetAll()
     {
-        UsersMergeData UsersMerge = new UsersMergeData();
-        return UsersMerge.GetAll();
+        UsersMergeData SUsersMerge = new UsersMergeData();
+        return SUsersMerge.GetAll();
     }
     public UsersMerge GetRowById(Object UserId)
     {
-        UsersMergeData UsersMerge = new UsersMergeData();
-        UsersMerge rUsersMerge = UsersMerge.GetRowById(UserId);
+        UsersMergeData SUsersMerge = new UsersMergeData();
+        UsersMerge rUsersMerge = SUsersMerge.GetRowById(UserId);
         // The data object's message is copied right after the call and replaces any earlier value,
         // including with an empty one on success.
-        vErrorMessage = UsersMerge.ErrorMessage;
+        vErrorMessage = SUsersMerge.ErrorMessage;
         return rUsersMerge;
     }
     public UsersMerge GetRowByUsername(Object UserName)
     {
-        UsersMergeData UsersMerge = new UsersMergeData();
+        UsersMergeData SUsersMerge = new UsersMergeData();
         // The same UsersMergeData pattern as GetRowById, looking the row up by user name instead.
-        UsersMerge rUsersMerge = UsersMerge.GetRowByUserName(UserName);
-        vErrorMessage = UsersMerge.ErrorMessage;
+        UsersMerge rUsersMerge = SUsersMerge.GetRowByUserName(UserName);
+        vErrorMessage = SUsersMerge.ErrorMessage;
         return rUsersMerge;
     }
     public String Update(UsersMerge UsersMerge)
