@@ -875,7 +875,6 @@ Public Class TlogmIO
         arCommandAt(ModemType.TlogM, RalmeRio.TlogmIO.CommandType.GetSMSNumber) = "AT+SMSLIST=@Index,?"
         arCommandAt(ModemType.TlogM, RalmeRio.TlogmIO.CommandType.GetTelephoneNumber) = "AT+GSMLIST=@Index,?"
         arCommandAt(ModemType.TlogM, RalmeRio.TlogmIO.CommandType.GetTelephonesList) = "AT+GSMLIST=?"
-        arCommandAt(ModemType.TlogM, RalmeRio.TlogmIO.CommandType.GetTelephonesList) = "AT+GSMLIST=?"
         arCommandAt(ModemType.TlogM, RalmeRio.TlogmIO.CommandType.GetID) = "AT+ID=?"
         arCommandAt(ModemType.TlogM, RalmeRio.TlogmIO.CommandType.GetSimNumber) = "AT+SIMNUMBER=?"
         arCommandAt(ModemType.TlogM, RalmeRio.TlogmIO.CommandType.ModulePresence) = "AT"
@@ -1752,7 +1751,7 @@ Public Class TlogmIO
     End Function
 
     Public Function GetTelephoneNumber(ByVal Index As String) As String
-        Return CleanResponse(ResponseAtCommand(arCommandAt(ModemType.TlogM, CommandType.GetTelephoneNumber).Replace("@Index", Index), ControlChars.Cr), arCommandAt(ModemType.TlogM, CommandType.GetTelephoneNumber).Replace("@Index", Index).Replace("@Index", Index))
+        Return CleanResponse(ResponseAtCommand(arCommandAt(ModemType.TlogM, CommandType.GetTelephoneNumber).Replace("@Index", Index), ControlChars.Cr), arCommandAt(ModemType.TlogM, CommandType.GetTelephoneNumber).Replace("@Index", Index))
 
     End Function
 
