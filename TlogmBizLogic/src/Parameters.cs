@@ -312,45 +312,45 @@ public class Parameters
     {
         DataTable dt = new DataTable("Parameters");
 
-        DataColumn dtColumn = new DataColumn();
-        dtColumn.ColumnName = "MultiUser";
-        dtColumn.DataType = System.Type.GetType("System.Boolean");
-        dt.Columns.Add(dtColumn);
+        DataColumn multiUserColumn = new DataColumn();
+        multiUserColumn.ColumnName = "MultiUser";
+        multiUserColumn.DataType = System.Type.GetType("System.Boolean");
+        dt.Columns.Add(multiUserColumn);
 
-        DataColumn dataColumn1 = new DataColumn();
-        dataColumn1.ColumnName = "LastUser";
-        dataColumn1.DataType = System.Type.GetType("System.String");
-        dt.Columns.Add(dataColumn1);
+        DataColumn lastUserColumn = new DataColumn();
+        lastUserColumn.ColumnName = "LastUser";
+        lastUserColumn.DataType = System.Type.GetType("System.String");
+        dt.Columns.Add(lastUserColumn);
 
-        DataColumn dataColumn2 = new DataColumn();
-        dataColumn2.ColumnName = "SqlConnection";
-        dataColumn2.DataType = System.Type.GetType("System.String");
-        dt.Columns.Add(dataColumn2);
+        DataColumn sqlConnectionColumn = new DataColumn();
+        sqlConnectionColumn.ColumnName = "SqlConnection";
+        sqlConnectionColumn.DataType = System.Type.GetType("System.String");
+        dt.Columns.Add(sqlConnectionColumn);
 
-        DataColumn dataColumn3 = new DataColumn();
-        dataColumn3.ColumnName = "SmsReadingsNumber";
-        dataColumn3.DataType = System.Type.GetType("System.String");
-        dt.Columns.Add(dataColumn3);
+        DataColumn smsReadingsNumberColumn = new DataColumn();
+        smsReadingsNumberColumn.ColumnName = "SmsReadingsNumber";
+        smsReadingsNumberColumn.DataType = System.Type.GetType("System.String");
+        dt.Columns.Add(smsReadingsNumberColumn);
 
-        DataColumn dataColumn4 = new DataColumn();
-        dataColumn4.ColumnName = "LanguageID";
-        dataColumn4.DataType = System.Type.GetType("System.String");
-        dt.Columns.Add(dataColumn4);
+        DataColumn languageIDColumn = new DataColumn();
+        languageIDColumn.ColumnName = "LanguageID";
+        languageIDColumn.DataType = System.Type.GetType("System.String");
+        dt.Columns.Add(languageIDColumn);
 
-        DataColumn dataColumn5 = new DataColumn();
-        dataColumn5.ColumnName = "TimeoutRS232";
-        dataColumn5.DataType = System.Type.GetType("System.String");
-        dt.Columns.Add(dataColumn5);
+        DataColumn timeoutRS232Column = new DataColumn();
+        timeoutRS232Column.ColumnName = "TimeoutRS232";
+        timeoutRS232Column.DataType = System.Type.GetType("System.String");
+        dt.Columns.Add(timeoutRS232Column);
 
-        DataColumn dataColumn6 = new DataColumn();
-        dataColumn6.ColumnName = "TimeoutSMS";
-        dataColumn6.DataType = System.Type.GetType("System.String");
-        dt.Columns.Add(dataColumn6);
+        DataColumn timeoutSMSColumn = new DataColumn();
+        timeoutSMSColumn.ColumnName = "TimeoutSMS";
+        timeoutSMSColumn.DataType = System.Type.GetType("System.String");
+        dt.Columns.Add(timeoutSMSColumn);
 
-        DataColumn dataColumn7 = new DataColumn();
-        dataColumn7.ColumnName = "TimeoutGSM";
-        dataColumn7.DataType = System.Type.GetType("System.String");
-        dt.Columns.Add(dataColumn7);
+        DataColumn timeoutGSMColumn = new DataColumn();
+        timeoutGSMColumn.ColumnName = "TimeoutGSM";
+        timeoutGSMColumn.DataType = System.Type.GetType("System.String");
+        dt.Columns.Add(timeoutGSMColumn);
 
         DataRow dr = dt.NewRow();
         dr["MultiUser"] = false;
