@@ -64,8 +64,7 @@ public class Utilities
         DESCryptoServiceProvider des = new DESCryptoServiceProvider();
         des.Key = Encoding.ASCII.GetBytes(sKey);
         des.IV = des.Key;
-        ICryptoTransform f = des.CreateEncryptor();
-        CryptoStream c = new CryptoStream(m, f, CryptoStreamMode.Write);
+        CryptoStream c = new CryptoStream(m, des.CreateEncryptor(), CryptoStreamMode.Write);
         StreamWriter w = new StreamWriter(c);
         w.WriteLine(data);
         w.Close();
